@@ -130,6 +130,7 @@ Public Class ContentControllerTests
         Assert.Equal("News", items(1).Title)
     End Sub
 
+    ''' <summary>Through the host page, as the host calls it: in this process, HttpRuntime would swap the configuration.</summary>
     <Fact>
     Public Sub UpgradeFillsMissingVersionsFor040201Only()
         Dim m As Integer = Fresh(110)
@@ -142,9 +143,10 @@ Public Class ContentControllerTests
         End Using
         reset.Close()
 
-        Assert.Equal("Module upgraded sucessfully", ctl.UpgradeModule("03.04.01"))
+        Dim admin As New Site("admin")
+        Assert.Contains("Module upgraded sucessfully", admin.Open("/Default.aspx?ctl=Upgrade&version=03.04.01"))
         Assert.Equal(0, ctl.ListContent(m).FindItemById(second).Version)
-        Assert.Equal("Module upgraded sucessfully", ctl.UpgradeModule("04.02.01"))
+        Assert.Contains("Module upgraded sucessfully", admin.Open("/Default.aspx?ctl=Upgrade&version=04.02.01"))
         Assert.Equal(1, ctl.ListContent(m).FindItemById(first).Version)
         Assert.Equal(2, ctl.ListContent(m).FindItemById(second).Version)
     End Sub
