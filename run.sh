@@ -40,7 +40,11 @@ layout() {
 
 stop() {
     for p in nginx mono; do
-        [ -f "$site/run/$p.pid" ] && kill "$(cat "$site/run/$p.pid")" 2>/dev/null || true
+        [ -f "$site/run/$p.pid" ] || continue
+        local pid; pid=$(cat "$site/run/$p.pid")
+        kill "$pid" 2>/dev/null || true
+        for _ in $(seq 20); do kill -0 "$pid" 2>/dev/null || break; sleep 0.5; done
+        kill -9 "$pid" 2>/dev/null || true
         rm -f "$site/run/$p.pid"
     done
 }

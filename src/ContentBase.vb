@@ -165,7 +165,7 @@ Public Class ContentBase
         For i As Integer = 0 To ActiveLocales.Count - 1
             ' CreateSpecificCulture turns a neutral code into a specific culture, so the
             ' stored value always has a region; "de" gives "de-DE".
-            Dim objLocale As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture(CType(SupportedLocales(i).Value, Locale).Code)
+            Dim objLocale As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture(CType(ActiveLocales(i).Value, Locale).Code)
             drp.Items.Add(New System.Web.UI.WebControls.ListItem(objLocale.DisplayName, objLocale.Name))
         Next
     End Sub

@@ -116,7 +116,12 @@ Partial Public Class Edit
     End Sub
 
     Private Sub cmdDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdDelete.Click
-
+        ' Removes every content item of the role being edited, as the Options delete does.
+        Dim oController As New ContentController
+        For Each oContent As ContentInfo In Me.ContentCollection.GetContentByRole(Me.CurrentRole)
+            oController.DeleteContent(oContent.ContentId)
+        Next
+        Response.Redirect(DotNetNuke.Common.Globals.NavigateURL(), True)
     End Sub
 
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
@@ -311,7 +316,7 @@ Partial Public Class Edit
                     ' settings only lasts until the next save.
                     oModules.DeleteModuleSetting(Me.ModuleId, "PNC_CONTENT_MODULETITLE_" & oControl.LCID)
 
-                    'Use the current version if content is edited
+                    'New content is version 1; an existing item keeps its version unless its text changes
                     Dim ContentVersion As Integer = 1
 
                     'Try to find existing item
@@ -320,6 +325,7 @@ Partial Public Class Edit
                     'Check for changes and set flags
                     If Not oContent Is Nothing Then
                         oControl.MatchContent(oContent, ContentHasChanged, DoUpdate)
+                        ContentVersion = oContent.Version
 
                         ' A fallback change alone forces a save. This happens when the row was
                         ' the fallback and the dropdown now names another locale, or when it

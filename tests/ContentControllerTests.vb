@@ -136,12 +136,7 @@ Public Class ContentControllerTests
         Dim m As Integer = Fresh(110)
         Dim first As Integer = Add(m, "GENERIC", "en-US", "a")
         Dim second As Integer = Add(m, "GENERIC", "en-US", "b")
-        Dim reset As New MySqlConnector.MySqlConnection(Configuration.ConfigurationManager.ConnectionStrings("SiteSqlServer").ConnectionString)
-        reset.Open()
-        Using cmd As New MySqlConnector.MySqlCommand("UPDATE Nuntio_Content SET Version = NULL WHERE ModuleId = 110", reset)
-            cmd.ExecuteNonQuery()
-        End Using
-        reset.Close()
+        Database.Execute("UPDATE Nuntio_Content SET Version = NULL WHERE ModuleId = 110")
 
         Dim admin As New Site("admin")
         Assert.Contains("Module upgraded sucessfully", admin.Open("/Default.aspx?ctl=Upgrade&version=03.04.01"))
@@ -152,3 +147,15 @@ Public Class ContentControllerTests
     End Sub
 
 End Class
+
+''' <summary>SQL that no job of the module offers, to set up a case.</summary>
+Friend Module Database
+    Private ReadOnly ConnectionString As String = Configuration.ConfigurationManager.ConnectionStrings("SiteSqlServer").ConnectionString
+
+    Sub Execute(ByVal sql As String)
+        Using conn As New MySqlConnector.MySqlConnection(ConnectionString), cmd As New MySqlConnector.MySqlCommand(sql, conn)
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+End Module

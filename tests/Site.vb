@@ -52,17 +52,19 @@ Public Class Site
         Return result
     End Function
 
-    ''' <summary>The full name of the one field whose name ends with the given part.</summary>
-    Public Function Name(ByVal ending As String) As String
-        Dim names = Regex.Matches(Html, "name=""([^""]*" & Regex.Escape(ending) & ")""").Cast(Of Match).Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).Distinct().ToList()
-        Assert.True(names.Count = 1, "fields named *" & ending & ": " & names.Count)
+    ''' <summary>The full name of the one field whose name ends with the given part, or of the first one after the given text.</summary>
+    Public Function Name(ByVal ending As String, Optional ByVal after As String = Nothing) As String
+        Dim start As Integer = If(after Is Nothing, 0, Html.IndexOf(after))
+        Assert.True(start >= 0, after & " is not on the page")
+        Dim names = Regex.Matches(Html.Substring(start), "name=""([^""]*" & Regex.Escape(ending) & ")""").Cast(Of Match).Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).Distinct().ToList()
+        Assert.True(names.Count = 1 OrElse (after IsNot Nothing AndAlso names.Count > 0), "fields named *" & ending & ": " & names.Count)
         Return names(0)
     End Function
 
     ''' <summary>Posts the form back, changed by the given fields (Nothing removes one), as a click on a link button, an image button or a submit button.</summary>
     Public Function Post(ByVal target As String, ByVal ParamArray changes() As KeyValuePair(Of String, String)) As String
         Dim form As Dictionary(Of String, String) = Fields()
-        Dim links = Regex.Matches(Html, "__doPostBack\(&#39;([^&]*)&#39;|__doPostBack\('([^']*)'").Cast(Of Match).Select(Function(m) m.Groups(1).Value & m.Groups(2).Value).Where(Function(n) n.EndsWith(target)).Distinct().ToList()
+        Dim links = Regex.Matches(Html, "__doPostBack\(\\?(?:&#39;|')([^&'\\]*)").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Where(Function(n) n.EndsWith(target)).Distinct().ToList()
         If links.Count = 1 Then
             form("__EVENTTARGET") = links(0)
         ElseIf Regex.IsMatch(Html, "type=""image""[^>]*name=""[^""]*" & Regex.Escape(target) & """") Then

@@ -53,6 +53,16 @@ Namespace DotNetNuke.UI.UserControls
             Rows = 12
             Columns = 80
         End Sub
+
+        ''' <summary>
+        ''' Written here because Mono indents the text inside the text area, and a browser posts
+        ''' the indent back as part of the text. A browser drops the first new line.
+        ''' </summary>
+        Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
+            writer.Write("<textarea name=""" & UniqueID & """ id=""" & ClientID & """ rows=""" & Rows & """ cols=""" & Columns & """>" & vbLf)
+            HttpUtility.HtmlEncode(Text, writer)
+            writer.Write("</textarea>")
+        End Sub
     End Class
 
 End Namespace
