@@ -32,7 +32,7 @@ build() {
 layout() {
     local module=$site/Desktopmodules/Nuntio.Content
     mkdir -p "$site/bin" "$site/run" "$site/Portals/0" "$module"
-    cp -r "$root"/stubs/site/{web.config,Default.aspx,Container.ascx,images} "$site/"
+    cp -r "$root"/stubs/site/{web.config,Default.aspx,Container.ascx,images,Admin} "$site/"
     cp "$root"/stubs/VBCompiler/bin/Debug/net48/*.dll "$site/bin/"
     cp "$root"/src/bin/Debug/net48/*.dll "$site/bin/"
     tar -C "$root/src" -c --exclude=bin --exclude=obj --exclude='*.vb' --exclude='*.vbproj' --exclude='*.sql' . | tar -C "$module" -x

@@ -130,7 +130,7 @@ Public Class ContentControllerTests
         Assert.Equal("News", items(1).Title)
     End Sub
 
-    ''' <summary>Through the host page, as the host calls it: in this process, HttpRuntime would swap the configuration.</summary>
+    ''' <summary>Through the host page, as the host calls it.</summary>
     <Fact>
     Public Sub UpgradeFillsMissingVersionsFor040201Only()
         Dim m As Integer = Fresh(110)
@@ -150,12 +150,25 @@ End Class
 
 ''' <summary>SQL that no job of the module offers, to set up a case.</summary>
 Friend Module Database
-    Private ReadOnly ConnectionString As String = Configuration.ConfigurationManager.ConnectionStrings("SiteSqlServer").ConnectionString
-
     Sub Execute(ByVal sql As String)
-        Using conn As New MySqlConnector.MySqlConnection(ConnectionString), cmd As New MySqlConnector.MySqlCommand(sql, conn)
+        Using conn As New MySqlConnector.MySqlConnection(TestSettings.Value("connectionStrings/add[@name='SiteSqlServer']/@connectionString")), cmd As New MySqlConnector.MySqlCommand(sql, conn)
             conn.Open()
             cmd.ExecuteNonQuery()
         End Using
     End Sub
+End Module
+
+''' <summary>
+''' The tests' App.config, read as a file: once anything in this process touches HttpRuntime,
+''' Mono hands ConfigurationManager the web's configuration instead.
+''' </summary>
+Friend Module TestSettings
+    Private ReadOnly Config As New Xml.XmlDocument
+
+    Function Value(ByVal path As String) As String
+        SyncLock Config
+            If Config.DocumentElement Is Nothing Then Config.Load(GetType(TestSettings).Assembly.Location & ".config")
+        End SyncLock
+        Return Config.SelectSingleNode("/configuration/" & path).Value
+    End Function
 End Module

@@ -10,7 +10,7 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class Site
 
-    Public Shared ReadOnly Root As String = Global.System.Configuration.ConfigurationManager.AppSettings("SiteUrl")
+    Public Shared ReadOnly Root As String = TestSettings.Value("appSettings/add[@key='SiteUrl']/@value")
 
     Private ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
     Private url As String

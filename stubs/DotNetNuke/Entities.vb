@@ -63,6 +63,14 @@ Namespace DotNetNuke.Entities.Modules
         Private _settings As Hashtable
         Private _nextActionId As Integer = -1
 
+        ''' <summary>
+        ''' A control made with New rather than loaded from its file resolves "~/" URLs against
+        ''' the site's root; a loaded control's own path replaces this one.
+        ''' </summary>
+        Public Sub New()
+            If HttpContext.Current IsNot Nothing Then AppRelativeVirtualPath = "~/Default.aspx"
+        End Sub
+
         Public Property ModuleConfiguration As ModuleInfo
 
         Public Property ModuleId() As Integer
