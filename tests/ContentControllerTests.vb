@@ -8,9 +8,7 @@ Public Class ContentControllerTests
     Private ReadOnly ctl As New ContentController
 
     Private Function Fresh(ByVal moduleId As Integer) As Integer
-        For Each c As ContentInfo In ctl.ListContent(moduleId).Items
-            ctl.DeleteContent(c.ContentId)
-        Next
+        Database.Clear(moduleId)
         Return moduleId
     End Function
 
@@ -155,6 +153,14 @@ Friend Module Database
             conn.Open()
             cmd.ExecuteNonQuery()
         End Using
+    End Sub
+
+    ''' <summary>Removes a module's content, so that a test starts on an empty module.</summary>
+    Sub Clear(ByVal moduleId As Integer)
+        Dim ctl As New ContentController
+        For Each c As ContentInfo In ctl.ListContent(moduleId).Items
+            ctl.DeleteContent(c.ContentId)
+        Next
     End Sub
 End Module
 

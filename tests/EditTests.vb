@@ -8,9 +8,7 @@ Public Class EditTests
 
     ''' <summary>Opens the editor of a module without content.</summary>
     Private Function Editor(ByVal moduleId As Integer) As Site
-        For Each c As ContentInfo In ctl.ListContent(moduleId).Items
-            ctl.DeleteContent(c.ContentId)
-        Next
+        Database.Clear(moduleId)
         admin = New Site("admin")
         admin.Open("/Default.aspx?language=en-US&ctl=Edit&mid=" & moduleId)
         Return admin

@@ -9,9 +9,7 @@ Public Class TokenTests
     Private ReadOnly ctl As New ContentController
 
     Private Sub Content(ByVal moduleId As Integer, ByVal text As String)
-        For Each c As ContentInfo In ctl.ListContent(moduleId).Items
-            ctl.DeleteContent(c.ContentId)
-        Next
+        Database.Clear(moduleId)
         ctl.AddContent(New ContentInfo With {.ModuleId = moduleId, .Role = "GENERIC", .Locale = "en-US", .Content = text, .Title = "Tokens", .Priority = 1, .CreatedBy = 1, .CreatedDate = Date.Now, .IsPublished = True, .Version = 1})
     End Sub
 

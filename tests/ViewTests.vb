@@ -8,9 +8,7 @@ Public Class ViewTests
     End Sub
 
     Private Function Clear(ByVal moduleId As Integer) As Integer
-        For Each c As ContentInfo In ctl.ListContent(moduleId).Items
-            ctl.DeleteContent(c.ContentId)
-        Next
+        Database.Clear(moduleId)
         Return moduleId
     End Function
 

@@ -26,13 +26,7 @@ Namespace DotNetNuke.Data
         End Function
 
         Public Sub ExecuteNonQuery(ByVal ProcedureName As String, ByVal ParamArray commandParameters() As Object)
-            Using cmd As MySqlCommand = Db.Command(Db.CallText(ProcedureName, commandParameters), commandParameters)
-                Try
-                    cmd.ExecuteNonQuery()
-                Finally
-                    cmd.Connection.Dispose()
-                End Try
-            End Using
+            Db.Execute(Db.CallText(ProcedureName, commandParameters), commandParameters)
         End Sub
 
         ''' <summary>The reader closes its connection when it is closed.</summary>

@@ -28,8 +28,9 @@ Namespace DotNetNuke.Framework
             End If
         End Sub
 
+        ''' <summary>Whether ASP.NET AJAX (System.Web.Extensions) can be loaded.</summary>
         Public Shared Function IsInstalled() As Boolean
-            Return GetType(ScriptManager) IsNot Nothing
+            Return Type.GetType("System.Web.UI.ScriptManager, System.Web.Extensions, Version=4.0.0.0, Culture=neutral, PublicKeyToken=31bf3856ad364e35", False) IsNot Nothing
         End Function
 
         ''' <summary>The control posts back the whole page, not only its UpdatePanel.</summary>
