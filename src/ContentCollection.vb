@@ -77,12 +77,12 @@ Public Class ContentCollection
     End Function
 
     Public Function GetNextVersion(ByVal Role As String, ByVal Locale As String) As Integer
-        ' Counts the matching entries instead of reading their Version values: three entries
-        ' for a role and locale give 4, and none give 1.
+        ' Follows the highest Version of the matching entries, so a deleted version is not
+        ' given again: versions 1 and 3 for a role and locale give 4, and none give 1.
         Dim intVersion As Integer = 0
         For Each objContent As ContentInfo In Items
-            If objContent.Locale.ToLower = Locale.ToLower AndAlso objContent.Role.ToLower = Role.ToLower Then
-                intVersion += 1
+            If objContent.Locale.ToLower = Locale.ToLower AndAlso objContent.Role.ToLower = Role.ToLower AndAlso objContent.Version > intVersion Then
+                intVersion = objContent.Version
             End If
         Next
         Return intVersion + 1

@@ -267,7 +267,7 @@ Partial Public Class ContentProcessor
                 If objPortal.UserTabId <> -1 Then
                     ReturnValue = "<a href=""" & Common.Globals.NavigateURL(objPortal.UserTabId) & """>"
                 Else
-                    ReturnValue = "<a href=""" & Common.Globals.NavigateURL("Profile", New String() {"UserID=" & UserInfo.UserID.ToString}) & """>"
+                    ReturnValue = "<a href=""" & Common.Globals.NavigateURL("Profile", New String() {"UserID=" & objUserObject.UserID.ToString}) & """>"
                 End If
                 ReturnValue = ReturnValue & Localization.GetString("txtProfile.Text", LocalResourceFile) & "</a>"
             End If
@@ -433,7 +433,7 @@ Partial Public Class ContentProcessor
     End Function
 
     ''' <summary>
-    ''' Each &lt;img tag must contain src=" followed by a closing double quote. The replacement
+    ''' Only an &lt;img tag with src=" and a closing double quote is changed. The replacement
     ''' runs over the whole HTML, so every copy of the same source text changes at once.
     ''' </summary>
     Private Function ProcessFileToken(ByVal strHTML As String) As String
@@ -451,11 +451,12 @@ Partial Public Class ContentProcessor
             strTemp = strHTML.Substring(intStringPos)
             intEndPos = strTemp.IndexOf(">")
             strTemp = strTemp.Substring(0, intEndPos + 1)
-            intStringPos = strTemp.IndexOf("src=")
-            ' Skips the five characters of src=" to reach the value.
-            strTemp = strTemp.Substring(intStringPos + 5)
+            intStringPos = strTemp.IndexOf("src=""")
+            ' Skips the five characters of src=" to reach the value. A tag without a
+            ' double-quoted source gives an empty value and is left as it is.
+            strTemp = If(intStringPos = -1, "", strTemp.Substring(intStringPos + 5))
             intEndPos = strTemp.IndexOf("""")
-            strTemp = strTemp.Substring(0, intEndPos)
+            strTemp = strTemp.Substring(0, Math.Max(intEndPos, 0))
             'Have Image, now what
             If strTemp.IndexOf("[PORTALFILEID=", 0) <> -1 Then
                 'We have a Token
@@ -468,7 +469,7 @@ Partial Public Class ContentProcessor
             Else
                 strFileID = strTemp
             End If
-            strHTML = strHTML.Replace(strTemp, strFileID)
+            If strTemp <> "" Then strHTML = strHTML.Replace(strTemp, strFileID)
             intStartPos = strHTML.IndexOf("<img", intStartPos + 4)
         End While
         Return strHTML
@@ -495,10 +496,10 @@ Partial Public Class ContentProcessor
             strTemp = strHTML.Substring(intStringPos)
             intEndPos = strTemp.IndexOf(">")
             strTemp = strTemp.Substring(0, intEndPos + 1)
-            intStringPos = strTemp.IndexOf("src=")
-            strTemp = strTemp.Substring(intStringPos + 5)
+            intStringPos = strTemp.IndexOf("src=""")
+            strTemp = If(intStringPos = -1, "", strTemp.Substring(intStringPos + 5))
             intEndPos = strTemp.IndexOf("""")
-            strTemp = strTemp.Substring(0, intEndPos)
+            strTemp = strTemp.Substring(0, Math.Max(intEndPos, 0))
             'Have Image, now what
             If (strTemp.ToLower.IndexOf(objPortal.HomeDirectory.ToLower)) <> -1 Then
                 Dim start As Integer = strTemp.ToLower.IndexOf(objPortal.HomeDirectory.ToLower)
@@ -508,7 +509,7 @@ Partial Public Class ContentProcessor
             Else
                 strFileLink = strTemp
             End If
-            strHTML = strHTML.Replace(strTemp, strFileLink)
+            If strTemp <> "" Then strHTML = strHTML.Replace(strTemp, strFileLink)
 
             intStartPos = strHTML.IndexOf("<img", intStartPos + 4)
         End While
@@ -615,10 +616,9 @@ Partial Public Class ContentProcessor
             userTimeZone = objPortal.TimeZoneOffset
         End If
 
-        ' Minutes is only the minutes part of the server's offset, not its total. During
-        ' daylight saving, +02:00 adds 0 and +05:30 adds 30.
+        ' During the server's daylight saving, its daylight shift (usually 60 minutes) is added.
         If TimeZone.CurrentTimeZone.IsDaylightSavingTime(Now()) Then
-            userTimeZone = userTimeZone + TimeZone.CurrentTimeZone.GetUtcOffset(Now()).Minutes
+            userTimeZone = userTimeZone + TimeZone.CurrentTimeZone.GetDaylightChanges(Now().Year).Delta.TotalMinutes
         End If
 
         Return userTimeZone
@@ -660,7 +660,7 @@ Partial Public Class ContentProcessor
                     "clearTimeout(clockID);" & _
                     "clockID  = 0;" & _
                 "}" & _
-                "var tDate = new Date(); " & _
+                "var tDate = new Date(); " & If(IsNumeric(MyTime), "tDate.setTime(tDate.getTime() + (tDate.getTimezoneOffset() + " & CInt(MyTime) & ") * 60000); ", "") & _
                 "var tHour = tDate.getHours(); if (tHour < 10){tHour =""0""+tHour;} " & _
                 "var tMinute = tDate.getMinutes(); if (tMinute < 10){tMinute =""0""+tMinute;} " & _
                 "var tSecond = tDate.getSeconds(); if (tSecond < 10){tSecond = ""0""+tSecond;} " & _
@@ -683,7 +683,8 @@ Partial Public Class ContentProcessor
             objSB.Append("</script>" & vbCrLf)
 
             ' The span starts with the server's time. After 500 ms the script replaces it with
-            ' the browser's local clock and then ticks every 1000 ms.
+            ' the clock at MyTime minutes from UTC, or the browser's local clock when MyTime is
+            ' not a number, and then ticks every 1000 ms.
             objSB.Append("<span id=""" & ModID.ToString & "_pncClock"">" & Now.ToLongTimeString & "</span>" & vbCrLf)
 
             objSB.Append("<script language=""JavaScript"">" & vbCrLf)

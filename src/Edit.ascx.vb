@@ -439,7 +439,9 @@ Partial Public Class Edit
             End If
 
 
-        Catch exc As Exception
+        Catch exc As Exception When Not TypeOf exc Is Threading.ThreadAbortException
+            ' The redirect of Update & Exit ends the response by a thread abort, which is no error.
+            DotNetNuke.Services.Exceptions.Exceptions.ProcessModuleLoadException(Me, exc)
         End Try
     End Sub
 

@@ -36,9 +36,9 @@ Public Class UIHelper
             Dim file As String = Nothing
 
             If uncompressed Then
-                file = "http://ajax.googleapis.com/ajax/libs/jquery/1.4.2/jquery.js"
+                file = "https://ajax.googleapis.com/ajax/libs/jquery/1.4.2/jquery.js"
             Else
-                file = "http://ajax.googleapis.com/ajax/libs/jquery/1.4.2/jquery.min.js"
+                file = "https://ajax.googleapis.com/ajax/libs/jquery/1.4.2/jquery.min.js"
             End If
 
             ' The header control with ID "jquery" guards against a second tag, so a repeated
@@ -80,9 +80,9 @@ Public Class UIHelper
             Dim dafile As String = Nothing
 
             If uncompressed Then
-                dafile = "http://ajax.googleapis.com/ajax/libs/jqueryui/1.8.1/jquery-ui.js "
+                dafile = "https://ajax.googleapis.com/ajax/libs/jqueryui/1.8.1/jquery-ui.js "
             Else
-                dafile = "http://ajax.googleapis.com/ajax/libs/jqueryui/1.8.1/jquery-ui.min.js "
+                dafile = "https://ajax.googleapis.com/ajax/libs/jqueryui/1.8.1/jquery-ui.min.js "
             End If
 
             ' The key "jqueryUI" makes repeated calls register the include only once per page.

@@ -148,7 +148,7 @@ Public Class uc_Options
 
             ' If the role is not in the list, FindByValue returns Nothing. That failure, like
             ' any other in this method, is caught and leaves the list as bound.
-            cboRoles.Items.FindByValue(SelectedRole).Selected = True
+            cboRoles.Items.FindByValue(_selectedRole).Selected = True
 
         Catch ex As Exception
 

@@ -26,10 +26,11 @@ Public Class ContentCollectionTests
     End Sub
 
     <Fact>
-    Public Sub GetNextVersionCountsTheItemsOfRoleAndLocale()
+    Public Sub GetNextVersionFollowsTheHighestVersionOfRoleAndLocale()
         Dim coll As ContentCollection = Collection(Item("GENERIC", "en-US", 1, False), Item("GENERIC", "en-US", 2, True), Item("GENERIC", "de-DE", 1, True))
         Assert.Equal(3, coll.GetNextVersion("generic", "en-us"))
         Assert.Equal(1, coll.GetNextVersion("Subscribers", "en-US"))
+        Assert.Equal(4, Collection(Item("GENERIC", "en-US", 3, True)).GetNextVersion("GENERIC", "en-US"))
     End Sub
 
     <Fact>

@@ -37,6 +37,7 @@ Public Class EditTests
     <Fact>
     Public Sub UpdateAddsTheContentOfEachLocale()
         Editor(21)
+        Assert.Equal(2, Regex.Matches(admin.Html, "src=""https://ajax\.googleapis\.com/").Count)
         admin.Post("ModuleControl$cmdUpdate", Site.Change(Field("en-US", "txtTitle"), "Hello"), Site.Change(Field("en-US", "ctlContent"), "<p>English</p>"),
                    Site.Change(Field("de-DE", "txtTitle"), "Hallo"), Site.Change(Field("de-DE", "ctlContent"), "<p>Deutsch</p>"), Site.Change(Field("de-DE", "chkIsPublished"), "on"))
         Assert.Equal("Hello English", Shown(21, ""))
@@ -44,6 +45,8 @@ Public Class EditTests
         Dim added As ContentInfo = Assert.Single(Items(21, "en-US"))
         Assert.Equal(New Object() {"GENERIC", 1, True, 1}, New Object() {added.Role, added.Version, added.IsPublished, added.CreatedBy})
         Assert.Equal(Constants.CONTENT_ADDED, Assert.Single(ctl.GetLogEntries(21, "en-US", "GENERIC")).Comment)
+        Save("en-US", New String("x"c, 300), "<p>English</p>")
+        Assert.Contains("Data too long", admin.Html)
     End Sub
 
     <Fact>

@@ -25,12 +25,12 @@ Public Class TokenTests
         Content(31, "old")
         Dim admin As New Site("admin")
         admin.Open("/Default.aspx?language=en-US&ctl=Edit&mid=31")
-        admin.Post("ModuleControl$cmdUpdate", Site.Change(admin.Name("ctlContent", "id=""tab_en-US"""), "<p><img src=""/Portals/0/" & name & """ /></p>"))
+        admin.Post("ModuleControl$cmdUpdate", Site.Change(admin.Name("ctlContent", "id=""tab_en-US"""), "<p><img src=""/Portals/0/" & name & """ /><img src='b.gif' /><img src="""" /></p>"))
 
         Dim stored As String = ctl.ListContent(31).FindItem("en-US", "GENERIC").Content
-        Dim id As Integer = CInt(Regex.Match(stored, "^<p><img src=""\[PORTALFILEID=(\d+)\]"" /></p>$").Groups(1).Value)
+        Dim id As Integer = CInt(Regex.Match(stored, "^<p><img src=""\[PORTALFILEID=(\d+)\]"" /><img src='b.gif' /><img src="""" /></p>$").Groups(1).Value)
         Assert.Equal(name, New DotNetNuke.Services.FileSystem.FileController().GetFileById(id, 0).FileName)
-        Assert.Contains("<img src=""/Portals/0/" & name & """ />", View(31, ""))
+        Assert.Contains("<img src=""/Portals/0/" & name & """ /><img src='b.gif' /><img src="""" />", View(31, ""))
         Assert.Contains("&lt;img src=&quot;/Portals/0/" & name & "&quot; /&gt;", admin.Open("/Default.aspx?language=en-US&ctl=Edit&mid=31"))
 
         Content(2, stored & "<img src=""[PORTALFILEID=999999]"" />")
@@ -56,6 +56,26 @@ Public Class TokenTests
         Dim anonymous As String = View(32, "")
         Assert.Contains("Guest|Guest|Guest|Nuntio Portal|", anonymous)
         Assert.Contains("|<a href=""/Default.aspx?tabid=1&ctl=Login&mid=32"">Login</a>|<a href=""/Default.aspx?tabid=1&ctl=Register&mid=32"">Register</a>|[Unknown:thing]|", anonymous)
+    End Sub
+
+    <Fact>
+    Public Sub UserTimeAddsTheDaylightShiftOfTheServer()
+        ' The server's zone is switched to one in daylight saving now: Berlin in the northern summer, else Sydney.
+        Dim zone As String = If(TimeZoneInfo.FindSystemTimeZoneById("Europe/Berlin").IsDaylightSavingTime(Date.UtcNow), "Europe/Berlin", "Australia/Sydney")
+        Dim cached As Reflection.FieldInfo = GetType(TimeZone).GetField("currentTimeZone", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim before As String = Environment.GetEnvironmentVariable("TZ")
+        Try
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData() : cached.SetValue(Nothing, Nothing)
+            Dim reader As New UserInfo With {.UserID = 2}
+            Dim processor As New ContentProcessor(reader, "[TIME:user]", "page", "", "", New PortalSettings, 34, New Hashtable)
+            processor.Process()
+            Dim shifted As Date = Date.UtcNow.AddMinutes(60)
+            Assert.Contains(processor.ParsedContent, {shifted, shifted.AddMinutes(-1)}.Select(Function(t) t.ToShortTimeString))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", before)
+            TimeZoneInfo.ClearCachedData() : cached.SetValue(Nothing, Nothing)
+        End Try
     End Sub
 
     <Fact>
