@@ -175,26 +175,26 @@ Public Class ContentBase
     ''' </remarks>
     Protected Function GetLocaleDisplay(ByVal Locale As System.Globalization.CultureInfo) As String
         Dim strHTML As String = ""
-        Dim objLocale As String
+        Dim strDisplayName As String
         ' Takes the text after the first hyphen as the flag name: "en-US" gives "US" and the
         ' image "US.gif". With no hyphen IndexOf returns -1, so the whole name is used.
-        Dim strLocale As String = Locale.Name.Substring(Locale.Name.IndexOf("-") + 1)
-        objLocale = Locale.DisplayName
+        Dim strRegion As String = Locale.Name.Substring(Locale.Name.IndexOf("-") + 1)
+        strDisplayName = Locale.DisplayName
         If StripLocaleBrackets Then
             Try
                 ' "English (United States)" has "(" at index 8, so Substring(0, 7) gives
                 ' "English". With no bracket the length is -2, Substring throws, and the catch
                 ' keeps the full display name.
-                objLocale = Locale.DisplayName.Substring(0, Locale.DisplayName.IndexOf("(") - 1).Trim
+                strDisplayName = Locale.DisplayName.Substring(0, Locale.DisplayName.IndexOf("(") - 1).Trim
             Catch
             End Try
         End If
         If IncludeLocaleIcon Then
             ' Flag images must sit under ModuleDirectory in images/flags and be named after
             ' the region part with a .gif extension.
-            strHTML += "<img src=" & Chr(34) & ModuleDirectory & "images/flags/" & strLocale & ".gif" & Chr(34) & " alt=" & Chr(34) & strLocale & Chr(34) & " />"
+            strHTML += "<img src=" & Chr(34) & ModuleDirectory & "images/flags/" & strRegion & ".gif" & Chr(34) & " alt=" & Chr(34) & strRegion & Chr(34) & " />"
         End If
-        strHTML += objLocale
+        strHTML += strDisplayName
         Return strHTML
     End Function
 #End Region

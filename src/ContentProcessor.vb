@@ -545,7 +545,7 @@ Partial Public Class ContentProcessor
             If useAbsolutePaths Then
                 Return strMimicDomain & objPortal.HomeDirectory & objFile.Folder & objFile.FileName
             Else
-                Return AddTrailingSlash(objPortal.HomeDirectory & objFile.Folder & objFile.FileName)
+                Return AddLeadingSlash(objPortal.HomeDirectory & objFile.Folder & objFile.FileName)
             End If
         Else
             ' An unknown file id yields a blank image on the portal domain instead of an
@@ -561,16 +561,16 @@ Partial Public Class ContentProcessor
         Dim objFileController As New FileController
         Dim objFile As New FileInfo
 
-        objFile = objFileController.GetFile(RemoveTrailingSlash(strFile), PortalId)
+        objFile = objFileController.GetFile(RemoveLeadingSlash(strFile), PortalId)
         If objFile Is Nothing Then
             Try
                 ' When the file is not yet in the store, the store is synchronized with disk
                 ' and the lookup retried. Failures of the synchronization are ignored.
                 SynchronizePortalStore(PortalId, objPortal.AdministratorRoleId, objPortal.HomeDirectoryMapPath)
-                objFile = objFileController.GetFile(RemoveTrailingSlash(strFile), PortalId)
+                objFile = objFileController.GetFile(RemoveLeadingSlash(strFile), PortalId)
             Catch
             End Try
-            objFile = objFileController.GetFile(RemoveTrailingSlash(strFile), PortalId)
+            objFile = objFileController.GetFile(RemoveLeadingSlash(strFile), PortalId)
         End If
         If Not objFile Is Nothing Then
             Return "[PORTALFILEID=" & objFile.FileId.ToString & "]"
@@ -584,7 +584,7 @@ Partial Public Class ContentProcessor
     ''' Prefixes '/' unless the path already begins with one. For example, "Portals/0/a.jpg"
     ''' becomes "/Portals/0/a.jpg", and an empty path becomes "/".
     ''' </summary>
-    Private Function AddTrailingSlash(ByVal strFilePath As String) As String
+    Private Function AddLeadingSlash(ByVal strFilePath As String) As String
         If strFilePath.IndexOf("/") = 0 Then
             Return strFilePath
         Else
@@ -595,7 +595,7 @@ Partial Public Class ContentProcessor
     ''' <summary>
     ''' Drops one leading '/' so the path matches the store's relative form.
     ''' </summary>
-    Private Function RemoveTrailingSlash(ByVal strFilePath As String) As String
+    Private Function RemoveLeadingSlash(ByVal strFilePath As String) As String
         If strFilePath.IndexOf("/") = 0 Then
             Return strFilePath.Substring(1)
         Else

@@ -500,10 +500,10 @@ Partial Public Class Edit
         For i As Integer = 0 To Me.SupportedLocales.Count - 1
             ci = Globalization.CultureInfo.CreateSpecificCulture(DirectCast(Me.SupportedLocales(i).Value, DotNetNuke.Services.Localization.Locale).Code)
 
-            Dim uc_Tab As uc_Tab = DirectCast(LoadControl(ResolveUrl("~" & Me.ModuleDirectory & "controls/uc_Tab.ascx")), uc_Tab)
-            uc_Tab.TabText = Me.GetLocaleDisplay(ci)
-            uc_Tab.Identifier = ci.Name
-            plhTabs.Controls.Add(uc_Tab)
+            Dim ucLocaleTab As uc_Tab = DirectCast(LoadControl(ResolveUrl("~" & Me.ModuleDirectory & "controls/uc_Tab.ascx")), uc_Tab)
+            ucLocaleTab.TabText = Me.GetLocaleDisplay(ci)
+            ucLocaleTab.Identifier = ci.Name
+            plhTabs.Controls.Add(ucLocaleTab)
 
             ' The tab is chosen only on the first load. Postbacks keep the value posted back
             ' in txtSelectedTab.
@@ -512,17 +512,15 @@ Partial Public Class Edit
             End If
         Next
 
-        ' This local shadows the ucPreferences field. It is only the tab header, not the
-        ' preferences control; the same applies to ucOptions below.
-        Dim ucPreferences As uc_Tab = DirectCast(LoadControl(ResolveUrl("~" & Me.ModuleDirectory & "controls/uc_Tab.ascx")), uc_Tab)
-        ucPreferences.TabText = "<img src=""" & Me.ModuleDirectory & "images/tab_settings.png"" alt=""Preferences"" />Preferences"
-        ucPreferences.Identifier = "nc_Preferences"
-        plhTabs.Controls.Add(ucPreferences)
+        Dim ucPreferencesTab As uc_Tab = DirectCast(LoadControl(ResolveUrl("~" & Me.ModuleDirectory & "controls/uc_Tab.ascx")), uc_Tab)
+        ucPreferencesTab.TabText = "<img src=""" & Me.ModuleDirectory & "images/tab_settings.png"" alt=""Preferences"" />Preferences"
+        ucPreferencesTab.Identifier = "nc_Preferences"
+        plhTabs.Controls.Add(ucPreferencesTab)
 
-        Dim ucOptions As uc_Tab = DirectCast(LoadControl(ResolveUrl("~" & Me.ModuleDirectory & "controls/uc_Tab.ascx")), uc_Tab)
-        ucOptions.TabText = "<img src=""" & Me.ModuleDirectory & "images/tab_settings.png"" alt=""Options"" />Optionen"
-        ucOptions.Identifier = "nc_Options"
-        plhTabs.Controls.Add(ucOptions)
+        Dim ucOptionsTab As uc_Tab = DirectCast(LoadControl(ResolveUrl("~" & Me.ModuleDirectory & "controls/uc_Tab.ascx")), uc_Tab)
+        ucOptionsTab.TabText = "<img src=""" & Me.ModuleDirectory & "images/tab_settings.png"" alt=""Options"" />Optionen"
+        ucOptionsTab.Identifier = "nc_Options"
+        plhTabs.Controls.Add(ucOptionsTab)
     End Sub
 
     Private Sub SelectTab(ByVal index As Integer)

@@ -316,16 +316,12 @@ Public Class uc_Editor
 
     End Function
 
-    ''' <summary>
-    ''' The parameter Version shadows the property, so Me.Version is needed to reach the current
-    ''' version.
-    ''' </summary>
-    Public Function GetRowCss(ByVal Version As String, ByVal strComment As String) As String
+    Public Function GetRowCss(ByVal strVersion As String, ByVal strComment As String) As String
         If (strComment = "CONTENT_MADE_HIDDEN") Or (strComment = "CONTENT_MADE_VISIBLE") Then
             Return "nc_history_cell"
         End If
 
-        If Convert.ToInt32(Version) = Me.Version Then
+        If Convert.ToInt32(strVersion) = Version Then
             Return "nc_history_active"
         Else
             Return "nc_history_cell"

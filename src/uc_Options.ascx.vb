@@ -315,7 +315,7 @@ Public Class uc_Options
 
     End Sub
 
-    Public Sub SetPriority(ByVal strRole As String, ByVal OldPosition As Integer, ByVal NewPosition As Integer)
+    Public Sub SetPriority(ByVal strRole As String, ByVal OldPosition As Integer, ByVal Offset As Integer)
 
         Dim colContent As New ContentCollection
         Dim ctlContent As New ContentController
@@ -323,8 +323,8 @@ Public Class uc_Options
         colContent = ctlContent.ListContent(ModuleId)
 
         Dim intOldPosition As Integer = OldPosition
-        ' NewPosition is added to OldPosition. Example: old 3 with -1 gives target 2.
-        Dim intNewPosition As Integer = OldPosition + NewPosition
+        ' Offset is added to OldPosition. Example: old 3 with -1 gives target 2.
+        Dim intNewPosition As Integer = OldPosition + Offset
         Dim intHighestPriority As Integer = colContent.HighestPriority
 
         Dim objContent, objContentU As ContentInfo
