@@ -48,7 +48,7 @@ Public Class ContentController
 
         'Log
         Dim objLog As ContentLogInfo = New ContentLogInfo
-        objLog.Comment = "CONTENT_ADDED"
+        objLog.Comment = Constants.CONTENT_ADDED
         objLog.ContentId = iContentID
         objLog.CreatedBy = objContent.CreatedBy
         objLog.CreatedDate = objContent.CreatedDate
@@ -67,7 +67,7 @@ Public Class ContentController
 
         'Log
         Dim objLog As ContentLogInfo = New ContentLogInfo
-        objLog.Comment = "CONTENT_NEWVERSION"
+        objLog.Comment = Constants.CONTENT_NEWVERSION
         objLog.ContentId = iContentID
         objLog.CreatedBy = objContent.CreatedBy
         objLog.CreatedDate = objContent.CreatedDate
@@ -90,9 +90,9 @@ Public Class ContentController
             ' not compared, so an update that leaves it unchanged still logs visible or
             ' hidden.
             If objContent.IsPublished = True Then
-                objLog.Comment = "CONTENT_MADE_VISIBLE"
+                objLog.Comment = Constants.CONTENT_MADE_VISIBLE
             Else
-                objLog.Comment = "CONTENT_MADE_HIDDEN"
+                objLog.Comment = Constants.CONTENT_MADE_HIDDEN
             End If
             objLog.ContentId = ContentId
             objLog.CreatedBy = UserId

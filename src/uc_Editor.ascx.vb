@@ -290,7 +290,7 @@ Public Class uc_Editor
     ''' content version, so their version details are hidden.
     ''' </summary>
     Public Function GetVersionVisibility(ByVal strComment As String) As Boolean
-        If (strComment = "CONTENT_MADE_HIDDEN") Or (strComment = "CONTENT_MADE_VISIBLE") Then
+        If (strComment = Constants.CONTENT_MADE_HIDDEN) Or (strComment = Constants.CONTENT_MADE_VISIBLE) Then
             Return False
         Else
             Return True
@@ -303,7 +303,7 @@ Public Class uc_Editor
     ''' the current Version. strVersion must be numeric.
     ''' </summary>
     Public Function GetToolsVisibility(ByVal strVersion As String, ByVal strComment As String) As Boolean
-        If (strComment = "CONTENT_MADE_HIDDEN") Or (strComment = "CONTENT_MADE_VISIBLE") Then
+        If (strComment = Constants.CONTENT_MADE_HIDDEN) Or (strComment = Constants.CONTENT_MADE_VISIBLE) Then
             Return False
         Else
 
@@ -317,7 +317,7 @@ Public Class uc_Editor
     End Function
 
     Public Function GetRowCss(ByVal strVersion As String, ByVal strComment As String) As String
-        If (strComment = "CONTENT_MADE_HIDDEN") Or (strComment = "CONTENT_MADE_VISIBLE") Then
+        If (strComment = Constants.CONTENT_MADE_HIDDEN) Or (strComment = Constants.CONTENT_MADE_VISIBLE) Then
             Return "nc_history_cell"
         End If
 
