@@ -78,7 +78,6 @@ Public Class ContentController
     End Function
 
     Public Sub UpdateContent(ByVal objContent As ContentInfo, ByVal UserId As Integer, ByVal UserComment As String, ByVal AddLog As Boolean)
-        Dim ContentId As Integer = objContent.ContentId
         ' Every column is sent, so the caller must pass a fully loaded object. Any field left
         ' unset overwrites the stored value.
         DataProvider.Instance().ExecuteNonQuery("Nuntio_Content_Update", objContent.ContentId, objContent.ModuleId, objContent.Locale, objContent.Content, DotNetNuke.Data.DataProvider.Instance.GetNull(objContent.Title), objContent.Role, objContent.Priority, objContent.CreatedBy, objContent.CreatedDate, objContent.IsPublished, objContent.IsFallback, objContent.Version)
@@ -94,7 +93,7 @@ Public Class ContentController
             Else
                 objLog.Comment = Constants.CONTENT_MADE_HIDDEN
             End If
-            objLog.ContentId = ContentId
+            objLog.ContentId = objContent.ContentId
             objLog.CreatedBy = UserId
             ' The log records the editing user and the current time, not the block's original
             ' creator and date.
@@ -110,8 +109,7 @@ Public Class ContentController
     End Sub
 
     Public Function AddLogEntry(ByVal objLog As ContentLogInfo) As Integer
-        Dim iLogId As Integer = DataProvider.Instance().ExecuteScalar("Nuntio_ContentLog_Add", objLog.ContentId, objLog.ModuleId, objLog.CreatedDate, objLog.CreatedBy, objLog.UserComment, objLog.Comment)
-        Return iLogId
+        Return DataProvider.Instance().ExecuteScalar("Nuntio_ContentLog_Add", objLog.ContentId, objLog.ModuleId, objLog.CreatedDate, objLog.CreatedBy, objLog.UserComment, objLog.Comment)
     End Function
 
     Public Function GetLogEntries(ByVal ModuleId As Integer, ByVal strLocale As String, ByVal strRole As String) As List(Of ContentLogInfo)
@@ -122,13 +120,11 @@ Public Class ContentController
 
     Public Function GetSearchItems(ByVal ModInfo As ModuleInfo) As SearchItemInfoCollection Implements ISearchable.GetSearchItems
         Dim SearchItemCollection As New SearchItemInfoCollection
-        Dim ObjContentCollection As New ContentCollection
-        ObjContentCollection = ListContent(ModInfo.ModuleID)
+        Dim ObjContentCollection As ContentCollection = ListContent(ModInfo.ModuleID)
 
-        Dim lstContent As New List(Of ContentInfo)
         ' Only GENERIC role blocks are indexed, so blocks limited to other roles stay out of
         ' search.
-        lstContent = ObjContentCollection.GetContentByRole("GENERIC")
+        Dim lstContent As List(Of ContentInfo) = ObjContentCollection.GetContentByRole("GENERIC")
 
         For Each objContent As ContentInfo In lstContent
             ' Decoding comes first so that encoded markup becomes real tags that Clean can
@@ -149,8 +145,7 @@ Public Class ContentController
     Public Function ExportModule(ByVal ModuleID As Integer) As String Implements IPortable.ExportModule
         Dim strXML As String = ""
 
-        Dim ObjContentCollection As New ContentCollection
-        ObjContentCollection = ListContent(ModuleID)
+        Dim ObjContentCollection As ContentCollection = ListContent(ModuleID)
         ' A module with no content exports an empty string, not an empty list element.
         If ObjContentCollection.Count <> 0 Then
             strXML += "<NuntioContentList>"

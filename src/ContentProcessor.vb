@@ -361,14 +361,12 @@ Partial Public Class ContentProcessor
     ''' </summary>
     Private Function ParseContent(ByVal strHTML As String) As String
 
-        Dim strDelimStart As String = "[]"
-        Dim arrDelim() As Char = strDelimStart.ToCharArray
-        Dim arrHTML() As String = strHTML.Split(arrDelim)
+        Dim arrHTML() As String = strHTML.Split("[]".ToCharArray)
         Dim sb As New System.Text.StringBuilder
         Dim strToken As String = ""
 
         For intTokenPos As Integer = 0 To arrHTML.Length - 1 Step 2
-            sb.Append(arrHTML(intTokenPos).ToString)
+            sb.Append(arrHTML(intTokenPos))
             ' An even count means the last piece follows an unclosed '['. That piece is still
             ' treated as a token.
             If intTokenPos < arrHTML.Length - 1 Then
@@ -559,9 +557,8 @@ Partial Public Class ContentProcessor
         ' in place of %20.
         strFile = strFile.Replace("%20", " ")
         Dim objFileController As New FileController
-        Dim objFile As New FileInfo
+        Dim objFile As FileInfo = objFileController.GetFile(RemoveLeadingSlash(strFile), PortalId)
 
-        objFile = objFileController.GetFile(RemoveLeadingSlash(strFile), PortalId)
         If objFile Is Nothing Then
             Try
                 ' When the file is not yet in the store, the store is synchronized with disk
@@ -645,7 +642,6 @@ Partial Public Class ContentProcessor
     ''' </summary>
     Private Function ShowClock(ByVal MyTime As String) As String
         Try
-            ShowClock = ""
             Dim objSB As New System.Text.StringBuilder("")
 
             'Clock Javascript'
@@ -691,7 +687,7 @@ Partial Public Class ContentProcessor
             objSB.Append("StartClock();" & vbCrLf)
             objSB.Append("</script>" & vbCrLf)
 
-            ShowClock = objSB.ToString
+            Return objSB.ToString
         Catch
             Return ""
         End Try

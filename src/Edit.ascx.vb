@@ -293,8 +293,7 @@ Partial Public Class Edit
             'Check priority
             Dim intPriority As Integer = Me.ContentCollection.GetNextPriority(Me.CurrentRole)
 
-            Dim strLocale As String = Me.CurrentLocale
-            Dim strRole As String = Me.CurrentRole
+            Dim strLocale As String
 
             For Each cControl As System.Web.UI.Control In plhEditors.Controls
                 If TypeOf cControl Is uc_Editor Then
@@ -366,7 +365,7 @@ Partial Public Class Edit
                         ci.ModuleId = Me.ModuleId
                         ci.Locale = oControl.Locale
                         ci.Role = Me.CurrentRole
-                        ci.IsPublished = CBool(oControl.ContentIsVisible)
+                        ci.IsPublished = oControl.ContentIsVisible
 
                         If drpFallbackLocale.SelectedValue.ToLower = oControl.Locale.ToLower Then
                             ci.IsFallback = True

@@ -99,19 +99,16 @@ Public Class View
 
     Private Sub GetContent()
 
-        Dim content As New ContentCollection
         Dim contentCtrl As New ContentController
-        content = contentCtrl.ListContent(Me.ModuleId)
+        Dim content As ContentCollection = contentCtrl.ListContent(Me.ModuleId)
 
-        Dim roleContentUnique As New List(Of ContentInfo)
-        roleContentUnique = content.GetRoleContentUnique
+        Dim roleContentUnique As List(Of ContentInfo) = content.GetRoleContentUnique
 
         ' The first matching role in list order wins. "generic" matches every visitor, in any
         ' letter case.
         For Each r As ContentInfo In roleContentUnique
             If PortalSecurity.IsInRole(r.Role) Or r.Role.ToLower = "generic" Then
-                Dim filteredContentByRole As New List(Of ContentInfo)
-                filteredContentByRole = content.GetContentByRole(r.Role)
+                Dim filteredContentByRole As List(Of ContentInfo) = content.GetContentByRole(r.Role)
 
                 ' A published entry in the current locale beats the role's fallback. If the
                 ' role has neither, the next role is tried.

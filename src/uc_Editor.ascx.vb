@@ -404,9 +404,7 @@ Public Class uc_Editor
         End Try
 
         Dim objContController As New ContentController
-        Dim objLogEntries As New List(Of ContentLogInfo)
-
-        objLogEntries = objContController.GetLogEntries(ModuleId, Locale, Role)
+        Dim objLogEntries As List(Of ContentLogInfo) = objContController.GetLogEntries(ModuleId, Locale, Role)
 
         If objLogEntries.Count > 0 Then
             pnlHistory.Visible = True
@@ -423,8 +421,8 @@ Public Class uc_Editor
         Dim strArg As String = CType(sender, LinkButton).CommandArgument
         ' CommandArgument is "version|locale". A missing locale part or a non-numeric version
         ' throws here, before the event is raised. Only the first two segments are used.
-        Dim intVersion As Integer = Convert.ToInt32(strArg.Split(Char.Parse("|"))(0))
-        Dim strLocale As String = strArg.Split(Char.Parse("|"))(1)
+        Dim intVersion As Integer = Convert.ToInt32(strArg.Split("|"c)(0))
+        Dim strLocale As String = strArg.Split("|"c)(1)
 
         RaiseEvent ContentLoaded(Me, New ContentChangedEventArgs(intVersion, Null.NullInteger, strLocale))
 
@@ -434,8 +432,8 @@ Public Class uc_Editor
 
         Dim strArg As String = CType(sender, LinkButton).CommandArgument
         ' CommandArgument is "id|locale", with the same parsing rules as cmdLoad_Click.
-        Dim intId As Integer = Convert.ToInt32(strArg.Split(Char.Parse("|"))(0))
-        Dim strLocale As String = strArg.Split(Char.Parse("|"))(1)
+        Dim intId As Integer = Convert.ToInt32(strArg.Split("|"c)(0))
+        Dim strLocale As String = strArg.Split("|"c)(1)
 
         RaiseEvent ContentDeleted(Me, New ContentChangedEventArgs(Null.NullInteger, intId, strLocale))
 

@@ -161,9 +161,7 @@ Public Class uc_Options
     Private Sub BindContentGrid()
 
         Dim ctlContent As New ContentController
-        Dim colContent As New ContentCollection
-
-        colContent = ctlContent.ListContent(ModuleId)
+        Dim colContent As ContentCollection = ctlContent.ListContent(ModuleId)
 
         grdContent.DataSource = colContent.GetRoleContentUnique()
         grdContent.DataBind()
@@ -204,13 +202,12 @@ Public Class uc_Options
     End Sub
 
     Public Function GetRolename(ByVal Rolename As String) As String
-        Dim strReturn, strRole As String
+        Dim strReturn As String
 
-        strRole = Rolename
-        If strRole = "GENERIC" Then
+        If Rolename = "GENERIC" Then
             strReturn = Localization.GetString("lblGeneric.Text", LocalResourceFile)
         Else
-            strReturn = strRole
+            strReturn = Rolename
         End If
 
         Return strReturn
@@ -231,11 +228,11 @@ Public Class uc_Options
         Dim strCmd As String = cmdButton.CommandName
         ' CommandArgument is "role|position". The position defaults to 1 when the second part
         ' is missing or not numeric.
-        Dim strRole As String = cmdButton.CommandArgument.Split(Char.Parse("|"))(0)
+        Dim strRole As String = cmdButton.CommandArgument.Split("|"c)(0)
 
         Dim intPosition As Integer = 1
         Try
-            intPosition = Convert.ToInt32(cmdButton.CommandArgument.Split(Char.Parse("|"))(1))
+            intPosition = Convert.ToInt32(cmdButton.CommandArgument.Split("|"c)(1))
         Catch
         End Try
 
@@ -280,10 +277,9 @@ Public Class uc_Options
     ''' </summary>
     Private Sub Reorder()
 
-        Dim colContent As New ContentCollection
         Dim ctlContent As New ContentController
 
-        colContent = ctlContent.ListContent(ModuleId)
+        Dim colContent As ContentCollection = ctlContent.ListContent(ModuleId)
         Dim objContent As ContentInfo
         Dim strRole As String = ""
 
@@ -293,8 +289,6 @@ Public Class uc_Options
         For intPrio = 0 To colContent.Count - 1
             objContent = colContent.GetContent(intPrio)
 
-            Dim ctlContentPrio As New ContentController
-
             If objContent.Role <> strRole Then
                 If Counter = -1 Then
                     Counter = intPrio + 1
@@ -302,12 +296,12 @@ Public Class uc_Options
                     Counter = Counter + 1
                 End If
 
-                ctlContentPrio.UpdatePriority(objContent.ContentId, Counter)
+                ctlContent.UpdatePriority(objContent.ContentId, Counter)
                 strRole = objContent.Role
 
             Else
 
-                ctlContentPrio.UpdatePriority(objContent.ContentId, Counter)
+                ctlContent.UpdatePriority(objContent.ContentId, Counter)
 
             End If
 
@@ -317,12 +311,10 @@ Public Class uc_Options
 
     Public Sub SetPriority(ByVal strRole As String, ByVal OldPosition As Integer, ByVal Offset As Integer)
 
-        Dim colContent As New ContentCollection
         Dim ctlContent As New ContentController
 
-        colContent = ctlContent.ListContent(ModuleId)
+        Dim colContent As ContentCollection = ctlContent.ListContent(ModuleId)
 
-        Dim intOldPosition As Integer = OldPosition
         ' Offset is added to OldPosition. Example: old 3 with -1 gives target 2.
         Dim intNewPosition As Integer = OldPosition + Offset
         Dim intHighestPriority As Integer = colContent.HighestPriority
@@ -339,7 +331,7 @@ Public Class uc_Options
                     ' The items currently at the target take the old position. colContent was
                     ' read before any update, so the loop below still sees the old priorities
                     ' and matches by role. Swapped items are therefore not moved twice.
-                    ctlContent.UpdatePriority(objContent.ContentId, intOldPosition)
+                    ctlContent.UpdatePriority(objContent.ContentId, OldPosition)
                 End If
             Next
 
