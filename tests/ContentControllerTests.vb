@@ -2,7 +2,7 @@ Imports DotNetNuke.Data
 Imports DotNetNuke.Entities.Modules
 Imports DotNetNuke.Services.Search
 
-''' <summary>The controller's jobs against the module's schema in MariaDB; each test owns its module ids.</summary>
+''' <summary>The controller's calls against the module's schema in MariaDB; each test owns its module ids.</summary>
 Public Class ContentControllerTests
 
     Private ReadOnly ctl As New ContentController
@@ -146,7 +146,7 @@ Public Class ContentControllerTests
 
 End Class
 
-''' <summary>SQL that no job of the module offers, to set up a case.</summary>
+''' <summary>SQL that the module itself does not run, to set up a case.</summary>
 Friend Module Database
     Sub Execute(ByVal sql As String)
         Using conn As New MySqlConnector.MySqlConnection(TestSettings.Value("connectionStrings/add[@name='SiteSqlServer']/@connectionString")), cmd As New MySqlConnector.MySqlCommand(sql, conn)
